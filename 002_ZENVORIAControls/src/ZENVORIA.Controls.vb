@@ -12,12 +12,12 @@ Imports System.Drawing.Design
 Public Class ZENVORIAPage
     Inherits System.Web.UI.Control
     Implements INamingContainer
-    Event DataBindBefore(ByVal s, ByVal e As System.EventArgs)
-    Event DataBindAfter(ByVal s, ByVal e As System.EventArgs)
-    Protected Sub OnDataBindAfter(ByVal s, ByVal e As System.EventArgs)
+    Event DataBindBefore(ByVal s As Object, ByVal e As System.EventArgs)
+    Event DataBindAfter(ByVal s As Object, ByVal e As System.EventArgs)
+    Protected Sub OnDataBindAfter(ByVal s As Object, ByVal e As System.EventArgs)
         RaiseEvent DataBindAfter(s, e)
     End Sub
-    Protected Sub OnDataBindBefore(ByVal s, ByVal e As System.EventArgs)
+    Protected Sub OnDataBindBefore(ByVal s As Object, ByVal e As System.EventArgs)
         RaiseEvent DataBindBefore(s, e)
     End Sub
   
@@ -1001,7 +1001,7 @@ Public Property Btn_PrevText() As String
             End If
         End If
         cyNum = cyNum * toPageNum
-        For id = cyFirst To cyLast
+        For id As Integer = cyFirst To cyLast
             mydr = mydt.NewRow
             mydt.Rows.Add(mydr)
         Next

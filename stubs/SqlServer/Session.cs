@@ -495,7 +495,7 @@ public class Session : IDisposable
                 }
                 var result = Statement(s);
                 if (result is ResultSet rs) { w.Rows(rs); w.Done(0x11, rs.Rows.Count, done); }
-                else if (result is long n) w.Done(0x11, n, done);
+                else if (result is long n) w.Done(0x11, n, done, 0xC5);
             }
             if (!rpc) w.Done(0, 0, 0xFD);
             return true;

@@ -353,9 +353,10 @@ public class TokenWriter
     }
 
     // DONE (0xFD), DONEPROC (0xFE) or DONEINPROC (0xFF); status 0x01 more, 0x02 error, 0x10 count.
-    public void Done(ushort status, long count, byte token = 0xFD)
+    // curcmd 0xC1 (SELECT) for a result set; the client counts the rows of other statements (0xC5).
+    public void Done(ushort status, long count, byte token = 0xFD, ushort command = 0xC1)
     {
-        Byte(token); UShort(status); UShort(0xC1); Long(count);
+        Byte(token); UShort(status); UShort(command); Long(count);
     }
 
     public void ReturnStatus(int value) { Byte(0x79); Int(value); }

@@ -53,6 +53,8 @@ namespace ZENDATO.Test
 
 		private void Page_Load(object sender, System.EventArgs e)
 		{
+			Kind = Request.QueryString["Kind"] ?? Kind;
+			DataID = Request.QueryString["DataID"] ?? DataID;
 			Response.Cache.SetNoStore();
 
 			Btn_Save.Attributes.Add("onclick", "return myCheck();");

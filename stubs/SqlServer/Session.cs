@@ -102,8 +102,9 @@ public class Session : IDisposable
         }.ToString());
         conn.Open();
         Sql("pragma journal_mode=wal");
-        Sql("create table if not exists sysobjects(id integer, name text collate nocase, xtype text collate nocase)");
-        Sql("create table if not exists syscolumns(id integer, name text collate nocase, xtype integer, length integer, colorder integer)");
+        // Keyed as SQL Server's catalog is clustered, so that a table's columns come in their order.
+        Sql("create table if not exists sysobjects(id integer primary key, name text collate nocase, xtype text collate nocase)");
+        Sql("create table if not exists syscolumns(id integer, name text collate nocase, xtype integer, length integer, colorder integer, primary key(id, colorder)) without rowid");
         Sql("create table if not exists systypes(name text collate nocase, xtype integer)");
         Sql("create table if not exists __procs(name text collate nocase primary key, params text, body text)");
         if (database == "master")

@@ -71,6 +71,8 @@ namespace ZENDATO.Test.Test
 
 		private void Page_Load(object sender, System.EventArgs e)
 		{
+			Kind = Request.QueryString["Kind"] ?? Kind;
+			DataID = Request.QueryString["DataID"] ?? DataID;
 			Btn_Save.Attributes.Add("onclick", "return myCheck();");
 			if (!IsPostBack)
 			{

@@ -57,6 +57,8 @@ namespace ZENDATO.Test.UC
 
 		private void Page_Load(object sender, System.EventArgs e)
 		{
+			Kind = Request.QueryString["Kind"] ?? Kind;
+			DataID = Request.QueryString["DataID"] ?? DataID;
 		}
 
 		/// <summary>

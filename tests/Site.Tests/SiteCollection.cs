@@ -1,0 +1,5 @@
+using TestSupport;
+using Xunit;
+
+[CollectionDefinition("site")]
+public class SiteCollection : ICollectionFixture<Site> { }

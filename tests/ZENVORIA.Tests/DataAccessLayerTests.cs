@@ -126,13 +126,17 @@ public class WritingTests
 	[Fact]
 	public void InsertDataStr_ReturnsTheNewIdAndUpdateDataChangesTheRow()
 	{
-		dal.RunSql("create table People (PersonID int identity(1,1) primary key, Name nvarchar(50), City nvarchar(50))");
+		dal.RunSql("create table People (PersonID int identity(1,1) primary key, Name nvarchar(50), City nvarchar(50), Note ntext)");
 		Assert.Equal("1", dal.InsertDataStr("People", new[] { "Name", "City" }, new[] { "张三", "北京" }));
 		Assert.Equal("2", dal.InsertDataStr("People", new[] { "Name", "City" }, new[] { "李四", "_n_" }));
 		Assert.Equal("", dal.RunSqlGetID("select isnull(City, '') from People where PersonID = 2"));
 
 		Assert.True(dal.UpdateData("People", new[] { "Name", "City" }, new[] { "_n_", "上海" }, "PersonID = 1"));
 		Assert.Equal(new[] { "张三", "上海" }, dal.RunSqlStrings("select Name, City from People where PersonID = 1"));
+
+		string note = new string('吉', 5000);
+		Assert.True(dal.UpdateData("People", new[] { "Note" }, new[] { note }, "PersonID = 2"));
+		Assert.Equal(note, dal.RunSqlGetID("select Note from People where PersonID = 2"));
 	}
 
 	[Fact]

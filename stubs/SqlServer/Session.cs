@@ -128,21 +128,25 @@ public class Session : IDisposable
     public void Commit() { tx?.Commit(); tx = null; }
     public void Rollback() { tx?.Rollback(); tx = null; }
 
-    void Sql(string sql, params object[] args)
+    // A command on this connection, inside its transaction when one is open; args bind as @p0, @p1, ...
+    SqliteCommand Command(string sql, params object[] args)
     {
-        using var cmd = conn.CreateCommand();
+        var cmd = conn.CreateCommand();
         cmd.Transaction = tx;
         cmd.CommandText = sql;
         for (int i = 0; i < args.Length; i++) cmd.Parameters.AddWithValue("@p" + i, args[i] ?? DBNull.Value);
+        return cmd;
+    }
+
+    void Sql(string sql, params object[] args)
+    {
+        using var cmd = Command(sql, args);
         cmd.ExecuteNonQuery();
     }
 
     List<object[]> Query(string sql, params object[] args)
     {
-        using var cmd = conn.CreateCommand();
-        cmd.Transaction = tx;
-        cmd.CommandText = sql;
-        for (int i = 0; i < args.Length; i++) cmd.Parameters.AddWithValue("@p" + i, args[i] ?? DBNull.Value);
+        using var cmd = Command(sql, args);
         using var r = cmd.ExecuteReader();
         var rows = new List<object[]>();
         while (r.Read())
@@ -312,10 +316,7 @@ public class Session : IDisposable
     object Execute(List<Tok> statement)
     {
         var used = new HashSet<string>();
-        string sql = Rewrite(statement, used);
-        using var cmd = conn.CreateCommand();
-        cmd.Transaction = tx;
-        cmd.CommandText = sql;
+        using var cmd = Command(Rewrite(statement, used));
         foreach (var v in used)
         {
             if (!vars.TryGetValue(v, out var value)) throw new SqlError(137, "Must declare the scalar variable \"@" + v + "\".");
@@ -397,7 +398,7 @@ public class Session : IDisposable
             int asAt = s.FindIndex(n, t => t.L == "as");
             string name = s[n].T.Trim('[', ']');
             string parameters = asAt > n + 1 ? string.Join(" ", s.Skip(n + 1).Take(asAt - n - 1).Select(t => t.T)) : "";
-            string body = string.Join(" ", s.Skip(asAt + 1).Select(t => t.K == 's' && t.T[0] != '\'' ? t.T.Substring(1) : t.T));
+            string body = string.Join(" ", s.Skip(asAt + 1).Select(t => t.T));
             Sql("insert or replace into __procs values(@p0, @p1, @p2)", name, parameters, body);
             return null;
         }
@@ -414,14 +415,12 @@ public class Session : IDisposable
     // select [top n] @a = expr, @b = expr [from ...]: each row read sets the variables, the last one stays.
     object AssignSelect(List<Tok> s, int at)
     {
-        int from = s.FindIndex(at, t => t.L == "from");
-        int depth = 0;
+        int from = s.Count, depth = 0;
         for (int j = at; j < s.Count; j++)
         {
             if (s[j].T == "(") depth++;
             if (s[j].T == ")") depth--;
             if (depth == 0 && s[j].L == "from") { from = j; break; }
-            if (j == s.Count - 1) from = s.Count;
         }
         var names = new List<string>();
         var query = s.Take(at).ToList();

@@ -438,7 +438,7 @@ namespace ZENVORIA
 						cm.Connection.Open();
 
 					DataStruct.BaseTitle[] GetNewsSorts = new DataStruct.BaseTitle[DataCount];
-					SqlDataReader Temp = cm.ExecuteReader();
+					using SqlDataReader Temp = cm.ExecuteReader();
 					int i = 0; while (Temp.Read())
 					{
 						GetNewsSorts[i].ID = Temp[0].ToString();
@@ -519,7 +519,7 @@ namespace ZENVORIA
 
                 DataStruct.ListTitle[] GetNewsSorts = new DataStruct.ListTitle[DataCount];
 
-                SqlDataReader Temp = cm.ExecuteReader();
+                using SqlDataReader Temp = cm.ExecuteReader();
                 int i = 0;
                 while (Temp.Read())
                 {
@@ -578,7 +578,7 @@ namespace ZENVORIA
 
                 DataStruct.CusTitle[] GetNewsSorts = new DataStruct.CusTitle[DataCount];
                 
-                SqlDataReader Temp = cm.ExecuteReader();
+                using SqlDataReader Temp = cm.ExecuteReader();
                 int i = 0;
                 int n = Temp.FieldCount - 2;
                 while (Temp.Read())
@@ -677,7 +677,7 @@ namespace ZENVORIA
 			if (cm.Connection.State == System.Data.ConnectionState.Broken || cm.Connection.State == System.Data.ConnectionState.Closed)
 				cm.Connection.Open();
 				
-			SqlDataReader Temp = cm.ExecuteReader(CommandBehavior.SingleRow);
+			using SqlDataReader Temp = cm.ExecuteReader(CommandBehavior.SingleRow);
 			if (Temp.Read() == true)
 			{
 				int tempfiel = Temp.FieldCount;
@@ -720,7 +720,7 @@ namespace ZENVORIA
                     cm.Connection.Open();
 
                 string[] strs = new string[dataCount];
-                SqlDataReader Temp = cm.ExecuteReader();
+                using SqlDataReader Temp = cm.ExecuteReader();
                 int i = 0;
                 while (Temp.Read())
                 {
@@ -747,7 +747,7 @@ namespace ZENVORIA
                 if (cm.Connection.State == System.Data.ConnectionState.Broken || cm.Connection.State == System.Data.ConnectionState.Closed)
                     cm.Connection.Open();
 
-                SqlDataReader Temp = cm.ExecuteReader();
+                using SqlDataReader Temp = cm.ExecuteReader();
                 System.Collections.IList IL = new System.Collections.ArrayList();
                 while (Temp.Read())
                     IL.Add(Temp[0].ToString());
@@ -772,7 +772,7 @@ namespace ZENVORIA
 				if (cm.Connection.State == System.Data.ConnectionState.Broken || cm.Connection.State == System.Data.ConnectionState.Closed)
 					cm.Connection.Open();
 
-				SqlDataReader Temp = cm.ExecuteReader(CommandBehavior.SingleRow);
+				using SqlDataReader Temp = cm.ExecuteReader(CommandBehavior.SingleRow);
 				if (Temp.Read() == true)
 					return Temp.GetValue(0).ToString();
 				else

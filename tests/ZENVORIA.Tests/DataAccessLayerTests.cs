@@ -211,11 +211,14 @@ public class WritingTests
 		dal.RunSql("create table Ledger (LedgerID int identity(1,1) primary key, Amount int)");
 		dal.TranBegin();
 		dal.RunSql("insert into Ledger (Amount) values (10)");
-		dal.RunSql("insert into Ledger (Amount) values (20)");
+		string id = dal.InsertDataStr("Ledger", new[] { "Amount" }, new[] { "20" });
+		Assert.Equal(id, dal.RunSqlGetID("select max(LedgerID) from Ledger"));
+		Assert.Equal(new[] { "20" }, dal.RunSqlStrings("select Amount from Ledger where LedgerID = " + id));
 		dal.TranCommit();
 		var other = new DataAccessLayer();
 		other.TranBegin();
-		other.RunSql("insert into Ledger (Amount) values (30)");
+		Assert.NotEqual("-1", other.InsertDataStr("Ledger", new[] { "Amount" }, new[] { "30" }));
+		Assert.Equal("3", other.RunSqlGetID("select count(1) from Ledger"));
 		other.RunSql("update Ledger set Amount = 0");
 		other.TranRollBack();
 		Assert.Equal(new[] { "10", "20" }, dal.RunSqlStringsByRow("select Amount from Ledger order by LedgerID"));

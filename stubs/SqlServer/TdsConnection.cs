@@ -28,15 +28,26 @@ public class TdsConnection
             {
                 var (type, reset, payload) = ReadMessage();
                 if (payload == null) break;
-                if (reset && session != null) session.Reset();
-                switch (type)
+                try
                 {
-                    case 0x12: PreLogin(); break;
-                    case 0x10: Login(payload); break;
-                    case 0x01: Batch(payload); break;
-                    case 0x03: Rpc(payload); break;
-                    case 0x0E: Transaction(payload); break;
-                    case 0x06: var w = new TokenWriter(); w.Done(0x20, 0, 0xFD); Send(w); break;
+                    if (reset && session != null) session.Reset();
+                    switch (type)
+                    {
+                        case 0x12: PreLogin(); break;
+                        case 0x10: Login(payload); break;
+                        case 0x01: Batch(payload); break;
+                        case 0x03: Rpc(payload); break;
+                        case 0x0E: Transaction(payload); break;
+                        case 0x06: var w = new TokenWriter(); w.Done(0x20, 0, 0xFD); Send(w); break;
+                    }
+                }
+                catch (Exception e) when (e is not IOException && e is not SocketException)
+                {
+                    // A request that fails answers its own client with the error; the connection goes on.
+                    var w = new TokenWriter();
+                    w.Error(50000, 16, e.Message);
+                    w.Done(0x02, 0, 0xFD);
+                    Send(w);
                 }
             }
         }

@@ -21,7 +21,7 @@ namespace ZENVORIA
         /// <summary>
         /// 保存错误信息的变量
         /// </summary>
-		static string errorMsg;
+		string errorMsg;
         /// <summary>
         /// 判断是否显示错误Sql语句
         /// </summary>
@@ -72,7 +72,7 @@ namespace ZENVORIA
         /// <summary>
         /// 判断是否使用事务方式
         /// </summary>
-		private static bool isUseTrans;
+		private bool isUseTrans;
 		/// <summary>
 		/// 默认构造函数，从配置文件中读取连接字符串
 		/// </summary>
@@ -173,6 +173,8 @@ namespace ZENVORIA
 		public void TranCommit()
 		{
 			sqlTrans.Commit();
+			isUseTrans = false;
+			cm.Transaction = null;
 			cm.Connection.Close();
 		}
 
@@ -182,6 +184,8 @@ namespace ZENVORIA
 		public void TranRollBack()
 		{
 			sqlTrans.Rollback();
+			isUseTrans = false;
+			cm.Transaction = null;
 			cm.Connection.Close();
 		}
 
@@ -439,7 +443,7 @@ namespace ZENVORIA
 
 					DataStruct.BaseTitle[] GetNewsSorts = new DataStruct.BaseTitle[DataCount];
 					using SqlDataReader Temp = cm.ExecuteReader();
-					int i = 0; while (Temp.Read())
+					int i = 0; while (i < DataCount && Temp.Read())
 					{
 						GetNewsSorts[i].ID = Temp[0].ToString();
 						GetNewsSorts[i].URL = Temp[1].ToString();
@@ -521,7 +525,7 @@ namespace ZENVORIA
 
                 using SqlDataReader Temp = cm.ExecuteReader();
                 int i = 0;
-                while (Temp.Read())
+                while (i < DataCount && Temp.Read())
                 {
                     GetNewsSorts[i].id = Temp[0].ToString();
                     GetNewsSorts[i].txt = Temp[1].ToString();
@@ -581,7 +585,7 @@ namespace ZENVORIA
                 using SqlDataReader Temp = cm.ExecuteReader();
                 int i = 0;
                 int n = Temp.FieldCount - 2;
-                while (Temp.Read())
+                while (i < DataCount && Temp.Read())
                 {
                     GetNewsSorts[i].ID = Temp[0].ToString();
                     GetNewsSorts[i].Title = Temp[1].ToString();
@@ -722,7 +726,7 @@ namespace ZENVORIA
                 string[] strs = new string[dataCount];
                 using SqlDataReader Temp = cm.ExecuteReader();
                 int i = 0;
-                while (Temp.Read())
+                while (i < dataCount && Temp.Read())
                 {
                     strs[i] = Temp[0].ToString();
                     i++;
@@ -896,7 +900,7 @@ namespace ZENVORIA
 			updatestr.Append(" where ");
 			updatestr.Append(tiaojian);
 			RunSql(updatestr.ToString());
-			return true;
+			return errorMsg == "0";
 		}
 
         /// <summary>

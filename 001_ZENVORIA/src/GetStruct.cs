@@ -101,7 +101,7 @@ namespace ZENVORIA
 				DBHelper.Dispose();
 				return null;
 			}
-			String sqlstr = SQLs[0].Replace("{0}",Query);
+			String sqlstr = SQLs[0].Replace("{0}",Query.Replace("'","''"));
 			ZENVORIA.DataStruct.BaseTitle[] Title = DBHelper.RunSqlStructBaseTitle(sqlstr,int.Parse(SQLs[4]),int.Parse(SQLs[1]),SQLs[3],int.Parse(SQLs[2]));
 			DBHelper.Dispose();
 			return Title;
@@ -117,7 +117,7 @@ namespace ZENVORIA
 				DBHelper.Dispose();
 				return null;
 			}
-			String sqlstr = SQLs[0].Replace("{n}",DataCount.ToString()).Replace("{0}",Query);
+			String sqlstr = SQLs[0].Replace("{n}",DataCount.ToString()).Replace("{0}",Query.Replace("'","''"));
 			ZENVORIA.DataStruct.BaseTitle[] Title = DBHelper.RunSqlStructBaseTitle(sqlstr,DataCount,int.Parse(SQLs[1]),SQLs[3],int.Parse(SQLs[2]));
 			DBHelper.Dispose();
 			return Title;

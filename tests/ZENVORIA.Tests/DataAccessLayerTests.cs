@@ -209,19 +209,32 @@ public class WritingTests
 	public void Transactions_KeepCommittedWorkAndDropRolledBackWork()
 	{
 		dal.RunSql("create table Ledger (LedgerID int identity(1,1) primary key, Amount int)");
+		var other = new DataAccessLayer();
 		dal.TranBegin();
 		dal.RunSql("insert into Ledger (Amount) values (10)");
 		string id = dal.InsertDataStr("Ledger", new[] { "Amount" }, new[] { "20" });
 		Assert.Equal(id, dal.RunSqlGetID("select max(LedgerID) from Ledger"));
 		Assert.Equal(new[] { "20" }, dal.RunSqlStrings("select Amount from Ledger where LedgerID = " + id));
+		other.Dispose();
 		dal.TranCommit();
-		var other = new DataAccessLayer();
-		other.TranBegin();
-		Assert.NotEqual("-1", other.InsertDataStr("Ledger", new[] { "Amount" }, new[] { "30" }));
-		Assert.Equal("3", other.RunSqlGetID("select count(1) from Ledger"));
-		other.RunSql("update Ledger set Amount = 0");
-		other.TranRollBack();
+		Assert.Equal("2", dal.RunSqlGetID("select count(1) from Ledger"));
+		dal.TranBegin();
+		Assert.NotEqual("-1", dal.InsertDataStr("Ledger", new[] { "Amount" }, new[] { "30" }));
+		Assert.Equal("3", dal.RunSqlGetID("select count(1) from Ledger"));
+		dal.RunSql("update Ledger set Amount = 0");
+		dal.TranRollBack();
 		Assert.Equal(new[] { "10", "20" }, dal.RunSqlStringsByRow("select Amount from Ledger order by LedgerID"));
+	}
+
+	[Fact]
+	public void ErrorMsg_IsTheObjectsOwn()
+	{
+		var failing = new DataAccessLayer();
+		StandIn.UseHttpContext("");
+		failing.RunSql("select * from NoSuchTable");
+		Assert.Equal("1", dal.RunSqlGetID("select 1"));
+		Assert.Contains("NoSuchTable", failing.ErrorMsg);
+		Assert.Equal("0", dal.ErrorMsg);
 	}
 }
 

@@ -46,9 +46,11 @@ public class GetStructTests
 
 		titles = GetStruct.GetBaseTitle("3", "news");
 		Assert.Equal(new[] { "新琴到货通知", "店庆活动" }, new[] { titles[0].Title, titles[1].Title });
+		Assert.Null(GetStruct.GetBaseTitle("3", "news'")[0].ID);
 
 		titles = GetStruct.GetBaseTitle("4", "tech", 1);
 		Assert.Equal("如何调音", titles[0].AllTitle);
+		Assert.Null(GetStruct.GetBaseTitle("4", "tech'", 1)[0].ID);
 		Assert.Null(GetStruct.GetBaseTitle("99"));
 	}
 

@@ -26,6 +26,7 @@ Public Class ZENVORIAPage
         bindShowDataObject("a")
     End Sub
     Public Sub BindThisPage()
+        If GetQuery0 = "" Then CreateQuery()
         GetDataCount()
         bindShowDataObject(Value_PageIndex)
     End Sub
@@ -711,6 +712,7 @@ Public Property Btn_PrevText() As String
         lbl_PageIndex2.Text = "/"
         lbl_PageCount.Text = "1"
         lbl_PageIndex3.Text = "页"
+        If lbl_PageSize.Text.Length = 0 Then lbl_PageSize.Text = "20"
         If lbl_PageSizeA.Text.Length = 0 Then lbl_PageSizeA.Text = "每页显示"
         If lbl_PageSizeB.Text.Length = 0 Then lbl_PageSizeB.Text = "条记录"
 
@@ -849,7 +851,7 @@ Public Property Btn_PrevText() As String
     Private Sub btn_GO_click(ByVal Sender As Object, ByVal E As System.EventArgs)
         If Value_DataAllCount = 0 Then Exit Sub
         Dim __ToPage = txt_PageNo.Text
-        __ToPage = Val(__ToPage)
+        __ToPage = Fix(Val(__ToPage))
         If Integer.Parse(__ToPage) < 1 Then __ToPage = "1"
         If Integer.Parse(__ToPage) > Integer.Parse(Value_PageCount) Then __ToPage = Value_PageCount
         bindShowDataObject(__ToPage)
@@ -972,7 +974,7 @@ Public Property Btn_PrevText() As String
         btn_Prev.Enabled = True
         If Value_PageIndex = "1" Or Value_DataAllCount = 0 Then btn_First.Enabled = False : btn_Prev.Enabled = False
         If Value_PageIndex = Value_PageCount Or Value_DataAllCount = 0 Then btn_Next.Enabled = False : btn_Last.Enabled = False
-        If Value_DataAllCount = 0 Or Value_PageSize = 1 Then btn_GO.Enabled = False
+        If Value_DataAllCount = 0 Or Value_PageCount = 1 Then btn_GO.Enabled = False
         '上面是页面的功能。
         Dim toPageNum As Integer = 10
         Dim mydt As New DataTable
@@ -993,10 +995,10 @@ Public Property Btn_PrevText() As String
             Else
                 cyFirst = 0
 
-                If cyNum < allPage \ toPageNum Then
+                If cyNum < (allPage - 1) \ toPageNum Then
                     cyLast = toPageNum + 1
                 Else
-                    cyLast = allPage Mod toPageNum
+                    cyLast = (allPage - 1) Mod toPageNum + 1
                 End If
             End If
         End If
@@ -1060,7 +1062,7 @@ Public Property Btn_PrevText() As String
         Dim aa As Integer = Value_DataAllCount
         Dim bb As Integer = Value_PageSize
         Value_PageCount = aa \ bb + IIf((aa Mod bb) = 0, 0, 1)
-        ViewState("LastQuery") = ViewState("LastQuery").Replace("{o}", aa - bb * (Value_PageCount - 1))
+        ViewState("LastQuery") = ViewState("LastQueryTemplate").Replace("{o}", aa - bb * (Value_PageCount - 1))
     End Sub
 #End Region
 
@@ -1164,7 +1166,7 @@ Public Property Btn_PrevText() As String
         sbd.Append(sqlOrderColumn2)
         sbd.Append(" ) as aa order by ")
         sbd.Append(sqlOrderColumn1)
-        ViewState("LastQuery") = sbd.ToString()
+        ViewState("LastQueryTemplate") = sbd.ToString()
         sbd.Remove(0, sbd.Length)
     End Sub
 #End Region
@@ -1283,7 +1285,7 @@ Public Property Btn_PrevText() As String
         If _sqlIsDesc = True Then
             sbd.Append(" desc ")
         End If
-        ViewState("LastQuery") = sbd.ToString()
+        ViewState("LastQueryTemplate") = sbd.ToString()
         sbd.Remove(0, sbd.Length)
 
     End Sub

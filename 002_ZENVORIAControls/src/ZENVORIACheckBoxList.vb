@@ -9,6 +9,7 @@ Public Class ZENVORIACheckBoxList
     Inherits CheckBoxList
 
     Protected Overrides Sub OnInit(ByVal e As System.EventArgs)
+        MyBase.OnInit(e)
         Me.CssClass = "chk"
         ' Bound data must have columns named ID and txt.
         Me.DataValueField = "ID"
@@ -140,7 +141,7 @@ Public Class ZENVORIACheckBoxList
     Public Sub AddItemByArray(ByVal ValuesAndTexts() As String)
         ' With an even count the first half are values and the second half texts. For example, 6
         ' elements give 3 items: values 0 to 2 and texts 3 to 5.
-        Dim itemsCount As Integer = CInt(ValuesAndTexts.Length / 2)
+        Dim itemsCount As Integer = ValuesAndTexts.Length \ 2
         For i As Integer = 0 To itemsCount - 1
             Me.Items.Add(New ListItem(ValuesAndTexts(itemsCount + i), ValuesAndTexts(i)))
         Next

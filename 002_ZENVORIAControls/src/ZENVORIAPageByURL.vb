@@ -106,6 +106,7 @@ Public Class ZENVORIAPageByURL
                 sqlresult = ""
                 For Each temp In argn
                     argvn = temp.Split("|")
+                    If argvn.Length > 1 Then argvn(1) = "[" & argvn(1).Replace("]", "]]").Replace(".", "].[") & "]"
                     tpn = argvn(0)
                     Select Case tpn
                         Case "101"
@@ -572,7 +573,7 @@ Public Class ZENVORIAPageByURL
             tempurl &= GetWebQuery() & strPageIndex
         End If
 
-        Return tempurl
+        Return HttpUtility.HtmlAttributeEncode(tempurl)
     End Function
 
     ''' <summary>
@@ -728,6 +729,7 @@ Public Class ZENVORIAPageByURL
     Private Function GetQueryByPower() As String
         Dim strSQL As New System.Text.StringBuilder(300)
         Dim strQuery = GetAllQuery '查询语句WebQuery 是网址传递过来的
+        EnsureChildControls() '末页的记录数要用总记录数
 
         Dim sqlstring, smdesc, smasc As String
         sqlstring = PowerOrderColumn
@@ -742,7 +744,7 @@ Public Class ZENVORIAPageByURL
         strSQL.Append(PowerIDColumn)
         strSQL.Append(" in ( ")
         strSQL.Append(" select top ")
-        strSQL.Append(PageSize)
+        strSQL.Append(IIf(PageIndex = PageCount, DataAllCount - PageSize * (PageCount - 1), PageSize))
         strSQL.Append(" ")
         strSQL.Append(PowerIDColumn)
         strSQL.Append("  from (")

@@ -10,6 +10,7 @@ Public Class ZENVORIARadioButtonList
     Inherits System.Web.UI.WebControls.RadioButtonList
 
     Protected Overrides Sub OnInit(ByVal e As System.EventArgs)
+        MyBase.OnInit(e)
         Me.CssClass = "chk"
         ' Bound query and procedure results must have columns named "ID" and "txt".
         Me.DataValueField = "ID"
@@ -120,7 +121,7 @@ Public Class ZENVORIARadioButtonList
     End Sub
     Public Sub AddItemByArray(ByVal ValuesAndTexts() As String)
         Dim i As Integer
-        Dim num As Integer = CInt(ValuesAndTexts.Length / 2)
+        Dim num As Integer = ValuesAndTexts.Length \ 2
         '第二种，项text和项value在同一数组中
         For i = 0 To num - 1
             Me.Items.Add(New ListItem(ValuesAndTexts(num + i), ValuesAndTexts(i)))

@@ -66,7 +66,7 @@ Public Class ZENVORIATextBox
                 Case "103"
                     Me.Attributes.Add("check", "^[0-9]+$") '数字类型
                 Case "104"
-                    Me.Attributes.Add("check", "^\S(\-?[0-9]*(\.[0-9]*)?)$") ' 数字类型，可含小数
+                    Me.Attributes.Add("check", "^(\-?[0-9]+(\.[0-9]*)?)$") ' 数字类型，可含小数
                 Case "105"
                     Me.Attributes.Add("check", "^\d{4}-\d{1,2}-\d{1,2}") '标准日期类型（yyyy-mm-dd）
                 Case "106"
@@ -113,7 +113,8 @@ Public Class ZENVORIATextBox
 #End Region
 
     Protected Overrides Sub OnInit(ByVal e As System.EventArgs)
-        If Me.CssClass IsNot Nothing Then Me.CssClass = "txts"
+        MyBase.OnInit(e)
+        If Me.CssClass = "" Then Me.CssClass = "txts"
     End Sub
 
 End Class

@@ -170,10 +170,8 @@ Public Property ListBindSQL() As String
         LstMaster = CType(Me.FindControl("Lst*0"), ZENVORIADropDownList)
         LstMaster.DataSource = ds.Tables(0)
         LstMaster.DataBind()
-        ' The stored value is "|"-joined. The first list is preselected only when it holds no "|".
-        If ArrMasterValue.Length = 1 Then
-            LstMaster.SetSelectedByValue(ArrMasterValue(0))
-        End If
+        ' The stored value is "|"-joined. Its first part preselects the first list.
+        LstMaster.SetSelectedByValue(ArrMasterValue(0))
     End Sub
 
 

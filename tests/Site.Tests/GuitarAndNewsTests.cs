@@ -58,14 +58,20 @@ public class GuitarAndNewsTests
 	}
 
 	[Fact]
-	public void AnEmptySerialNumber_IsRefused()
+	public void AnEmptyOrTakenSerialNumber_IsRefused()
 	{
 		string before = Site.Sql("select count(1) from Shop_GuitarInfo");
 		string form = site.Get("Test/Detail_Guitar.aspx?Kind=1");
 		string saved = site.Post("Test/Detail_Guitar.aspx?Kind=1", form, "Txt_SerialNumber", "  ", "Txt_Builder", "Nobody", "Btn_Save", "保存");
 		Assert.Contains("alert('姓名不能为空！')", saved);
 		Assert.DoesNotContain("myReturn();", saved);
+		saved = site.Post("Test/Detail_Guitar.aspx?Kind=1", form, "Txt_SerialNumber", "V95693", "Txt_Builder", "Nobody", "Btn_Save", "保存");
+		Assert.Contains("alert('已经有这个名称的......了，请......！')", saved);
 		Assert.Equal(before, Site.Sql("select count(1) from Shop_GuitarInfo"));
+
+		string page = "Test/Detail_Guitar.aspx?Kind=2&DataID=" + NewGuitar("T-TAKEN-1");
+		Assert.DoesNotContain("myReturn();", site.Post(page, site.Get(page), "Txt_SerialNumber", "V95693", "Btn_Save", "保存"));
+		Assert.Equal("1", Site.Sql("select count(1) from Shop_GuitarInfo where SerialNumber = 'V95693'"));
 	}
 
 	[Fact]

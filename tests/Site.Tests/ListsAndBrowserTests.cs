@@ -71,6 +71,13 @@ public class DatabaseBrowserTests
 		return Regex.Matches(html, @"<tr>\s*<td>(\d+)</td>").Cast<Match>().Select(m => m.Groups[1].Value).ToArray();
 	}
 
+	string OpenTable(string table)
+	{
+		string html = ChooseZendato(Open("", "zendato"));
+		string link = Regex.Match(html, @"__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)"">" + table + "</a>").Groups[1].Value;
+		return site.Post("zh/_Default.aspx", html, "__EVENTTARGET", link);
+	}
+
 	[Fact]
 	public void AWrongPassword_ListsNoDatabaseAndLogsTheError()
 	{
@@ -79,6 +86,7 @@ public class DatabaseBrowserTests
 		string html = Open("", "wrong");
 		Assert.Empty(Site.Options(Site.Select(html, "Lst_DB")));
 		Assert.Contains("Login failed for user 'sa'", File.ReadAllText(log).Substring((int)before / 2));
+		Assert.Empty(Site.Options(Site.Select(Open("", "zendato;"), "Lst_DB")));
 	}
 
 	[Fact]
@@ -104,9 +112,7 @@ public class DatabaseBrowserTests
 	{
 		Site.Sql("create table Paging (Num int primary key, Name nvarchar(20))");
 		for (int i = 1; i <= 25; i++) Site.Sql("insert into Paging (Num, Name) values (" + i + ", 'row" + i + "')");
-		string html = ChooseZendato(Open("", "zendato"));
-		string link = Regex.Match(html, @"__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)"">Paging</a>").Groups[1].Value;
-		html = site.Post("zh/_Default.aspx", html, "__EVENTTARGET", link);
+		string html = OpenTable("Paging");
 		Assert.Equal(Enumerable.Range(16, 10).Reverse().Select(n => n.ToString()), Column(html));
 		Assert.Contains(">25</span>", html);
 
@@ -123,5 +129,15 @@ public class DatabaseBrowserTests
 		html = site.Post("zh/_Default.aspx", html, "Page1$txt_No", "3", "__EVENTTARGET", "Page1$btn_GO");
 		Assert.Equal(new[] { "5", "4", "3", "2", "1" }, Column(html));
 		Assert.Contains("id=\"Page1_lbl_PageIndex11\" style=\"color:Red;\">3</span>", html);
+	}
+
+	[Fact]
+	public void TwentyPages_ListTheLastTenAndGoTakesTheWholePart()
+	{
+		Site.Sql("create table Pages20 (Num int primary key)" + string.Concat(Enumerable.Range(1, 200).Select(i => " insert into Pages20 (Num) values (" + i + ")")));
+		string html = site.Post("zh/_Default.aspx", OpenTable("Pages20"), "Page1$txt_No", "15.5", "__EVENTTARGET", "Page1$btn_GO");
+		Assert.Equal("60", Column(html)[0]);
+		var links = Regex.Matches(html, @"linkBtnID[^>]*>([^<]*)&nbsp;</a>").Cast<Match>().Select(m => m.Groups[1].Value);
+		Assert.Equal(new[] { "...", "[11]", "[12]", "[13]", "[14]", "-15-", "[16]", "[17]", "[18]", "[19]", "[20]" }, links);
 	}
 }

@@ -32,14 +32,15 @@ Public Class ExamplePageTests
         Assert.Contains("第<font color='red'>1/2</font>页", html)
         Assert.Contains("'cssPage'>首页</TD>", html)
         Assert.Contains("'cssPage'>上一页</TD>", html)
-        Assert.Contains("href='/Example.aspx?&pageno=2' target='_self' class='cssPage'>下一页</a>", html)
-        Assert.Contains("href='/Example.aspx?&pageno=2' target='_self' class='cssPage'>末页</a>", html)
+        Assert.Contains("href='/Example.aspx?&amp;pageno=2' target='_self' class='cssPage'>下一页</a>", html)
+        Assert.Contains("href='/Example.aspx?&amp;pageno=2' target='_self' class='cssPage'>末页</a>", html)
 
         html = site.Get("Example.aspx?pageno=2")
         Assert.Equal({"1 11277"}, Rows(html))
         Assert.Contains("href='/Example.aspx?pageno=1' target='_self' class='cssPage'>首页</a>", html)
         Assert.Contains("href='/Example.aspx?pageno=1' target='_self' class='cssPage'>上一页</a>", html)
         Assert.Contains("'cssPage'>末页</TD>", html)
+        Assert.Contains("href='/Example.aspx?name=O&#39;Neil&amp;pageno=1' target='_self'", site.Get("Example.aspx?name=O'Neil&pageno=2"))
     End Sub
 
     <Fact>

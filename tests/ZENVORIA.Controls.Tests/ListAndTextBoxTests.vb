@@ -38,6 +38,29 @@ Public Class ZENVORIATextBoxTests
     End Sub
 End Class
 
+Public Class OnInitTests
+
+    Private Shared Function RaisesInit(ByVal control As Control) As Boolean
+        Dim raised As Boolean = False
+        AddHandler control.Init, Sub() raised = True
+        Call New Page().Controls.Add(control)
+        GetType(Control).GetMethod("OnInit", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(control, {EventArgs.Empty})
+        Return raised
+    End Function
+
+    <Fact>
+    Public Sub OnInit_RaisesInitAndKeepsAGivenClass()
+        Dim box As New ZENVORIATextBox With {.CssClass = "wide"}
+        Assert.True(RaisesInit(box))
+        Assert.Equal("wide", box.CssClass)
+        Dim plain As New ZENVORIATextBox
+        RaisesInit(plain)
+        Assert.Equal("txts", plain.CssClass)
+        Assert.True(RaisesInit(New ZENVORIACheckBoxList))
+        Assert.True(RaisesInit(New ZENVORIARadioButtonList))
+    End Sub
+End Class
+
 Public Class ZENVORIACheckBoxListTests
 
     <Fact>

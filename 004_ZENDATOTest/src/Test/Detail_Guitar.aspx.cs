@@ -182,7 +182,7 @@ namespace ZENDATO.Test.Test
 
 				if (Kind == "1")
 				{
-					sql = "select top 1 1 from Shop_GuitarInfo where GuitarID ='" + FieldValue[0].Replace("'", "''") + "'";
+					sql = "select top 1 1 from Shop_GuitarInfo where SerialNumber ='" + FieldValue[0].Replace("'", "''") + "'";
 					if (dal.RunSqlExists(sql))
 					{
 						ZENVORIA.Functions.PageRegisterAlert(this.Page, "已经有这个名称的......了，请......！");
@@ -193,7 +193,7 @@ namespace ZENDATO.Test.Test
 				}
 				else if (Kind == "2")
 				{
-					sql = "select top 1 1 from Shop_GuitarInfo where GuitarID ='" + FieldValue[0].Replace("'", "''") + "'  and GuitarID <> '" + (DataID + "").Replace("'", "''") + "'";
+					sql = "select top 1 1 from Shop_GuitarInfo where SerialNumber ='" + FieldValue[0].Replace("'", "''") + "'  and GuitarID <> '" + (DataID + "").Replace("'", "''") + "'";
 					if (dal.RunSqlExists(sql))
 					{
 						ZENVORIA.Functions.PageRegisterAlert(this.Page, "已经有这个名称的......了，请......！");

@@ -78,9 +78,9 @@ namespace ZENDATO.Test.Test
 
 		private void Button2_Click(object sender, System.EventArgs e)
 		{
-			int a = int.Parse(Txt1.Text);
+			int a;
 
-			Txt2.Text = (a * 0.0234 / 4.0 * 0.95).ToString();
+			Txt2.Text = int.TryParse(Txt1.Text, out a) ? (a * 0.0234 / 4.0 * 0.95).ToString() : "";
 		}
 	}
 }

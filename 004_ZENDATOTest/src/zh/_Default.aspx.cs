@@ -96,9 +96,13 @@ namespace ZENDATO.Test.zh
 			else
 				sourt=".\\" + Txt_SL.TextTrimNone;
 			
-			return "data source=" + sourt + ";initial catalog=" +DbName +
-				";persist security info=False;user id=" + Txt_SA.TextTrimNone +
-				";pwd=" + Txt_PWD.TextTrimNone + ";";
+			System.Data.SqlClient.SqlConnectionStringBuilder builder = new System.Data.SqlClient.SqlConnectionStringBuilder();
+			builder.DataSource = sourt;
+			builder.InitialCatalog = DbName;
+			builder.PersistSecurityInfo = false;
+			builder.UserID = Txt_SA.TextTrimNone;
+			builder.Password = Txt_PWD.TextTrimNone;
+			return builder.ConnectionString;
 		}
 
 		private void DataList1_ItemCommand(object source, System.Web.UI.WebControls.DataListCommandEventArgs e)

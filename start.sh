@@ -1,11 +1,11 @@
 #!/usr/bin/env bash
 # Starts the web site on http://127.0.0.1:$PORT/ (default 8080): the SQL Server stand-in of
-# stubs/SqlServer with the ZENDATO database, fastcgi-mono-server4 for 004_ZENDATOTest/src and nginx
+# stubs/SqlServer with the ZENDATO database, fastcgi-mono-server4 for src/ZENDATO.Test and nginx
 # in front of it. Stays in the foreground; Ctrl-C stops all three.
 # Settings: PORT, FCGI_PORT (9000), SQL_PORT (1433), SQL_INSTANCE (ZENDATO), RUN_DIR (.run: data and logs).
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
-site=$here/004_ZENDATOTest/src
+site=$here/src/ZENDATO.Test
 PORT=${PORT:-8080}
 FCGI_PORT=${FCGI_PORT:-9000}
 SQL_PORT=${SQL_PORT:-1433}
@@ -25,7 +25,7 @@ pids+=($!)
 fastcgi-mono-server4 /applications=/:"$site"/ /socket=tcp:127.0.0.1:"$FCGI_PORT" > "$RUN_DIR/fastcgi.log" 2>&1 &
 pids+=($!)
 sed -e "s|@RUN@|$RUN_DIR|g" -e "s|@SITE@|$site|g" -e "s|@PORT@|$PORT|g" -e "s|@FCGI_PORT@|$FCGI_PORT|g" \
-	"$here/004_ZENDATOTest/nginx.conf.template" > "$RUN_DIR/nginx.conf"
+	"$here/nginx.conf.template" > "$RUN_DIR/nginx.conf"
 nginx -c "$RUN_DIR/nginx.conf" &
 pids+=($!)
 echo "Site: http://127.0.0.1:$PORT/List_Guitar.aspx"

@@ -19,7 +19,7 @@ namespace TestSupport
 	public sealed class Site : IDisposable
 	{
 		public const string Db = "data source=127.0.0.1;initial catalog=ZENDATO;user id=sa;pwd=zendato;";
-		public readonly string Root = Path.Combine(StandIn.RepoRoot(), "004_ZENDATOTest", "src");
+		public readonly string Root = Path.Combine(StandIn.RepoRoot(), "src", "ZENDATO.Test");
 		readonly string runDir = Path.Combine(Path.GetTempPath(), "site-" + Guid.NewGuid().ToString("N"));
 		readonly Process process;
 		readonly HttpClient http = new HttpClient { Timeout = TimeSpan.FromMinutes(3) };

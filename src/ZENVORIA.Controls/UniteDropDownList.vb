@@ -203,14 +203,12 @@ Public Property ListBindSQL() As String
 
     Public Function bindFristList() As Boolean
         ' Within one instance, a list that already has a data source is not queried again.
-        If lst1.DataSource Is Nothing = False Then
+        If lst1.DataSource IsNot Nothing Then
             Return True
         End If
 
-        Dim IsSQL As Boolean = isUseSQL
-
         Dim DBConn As New DataAccessLayer
-        Dim ds As New DataSet
+        Dim ds As DataSet
         Dim dt As DataTable
 
         ds = DBConn.RunSqlDataSet(Me.ListBindSQL)
@@ -241,7 +239,7 @@ Public Property ListBindSQL() As String
 
         ' When both defaults are set, the text match runs last, so it decides the selection.
         If Not (ViewState("SetListDefaultText") Is Nothing) Then
-            lst1.SetSelectedByText((ViewState("SetListDefaultText")))
+            lst1.SetSelectedByText(ViewState("SetListDefaultText"))
         End If
 
         '2.添加动态列表的size和数组
@@ -396,7 +394,7 @@ Namespace ZENVORIA.Controls.ITemplate
     Public Class AddLinkButtonTemplate
         Implements System.Web.UI.ITemplate
         Public Sub InstantiateIn(ByVal container As System.Web.UI.Control) Implements System.Web.UI.ITemplate.InstantiateIn
-            Dim linkbtn As Object = New LinkButton
+            Dim linkbtn As New LinkButton
             linkbtn.CssClass = "color_5"
             linkbtn.ID = "linkBtnID"
 

@@ -1,6 +1,4 @@
 Imports System
-Imports System.Data.SqlClient
-Imports DataAccessLayer
 Imports System.Web.UI.WebControls
 Imports System.Web.UI
 
@@ -77,7 +75,7 @@ Public Class ZENVORIACheckBoxList
     End Function
 
     Public Function BindListBySQL(ByVal sqlString As String)
-        Dim Dal As Object = New DataAccessLayer
+        Dim Dal As New DataAccessLayer
         Me.DataSource = Dal.RunSqlDataTable(sqlString)
         ' DataBind builds the items now, so the data layer can be disposed right after.
         Me.DataBind()
@@ -85,7 +83,7 @@ Public Class ZENVORIACheckBoxList
     End Function
 
     Public Function BindListBySQL(ByVal sqlString As String, ByVal isAddItem As Boolean)
-        Dim Dal As Object = New DataAccessLayer
+        Dim Dal As New DataAccessLayer
         Me.DataSource = Dal.RunSqlDataTable(sqlString)
         Me.DataBind()
         Dal.Dispose()

@@ -56,14 +56,14 @@ Public Class ZENVORIARadioButtonList
     End Sub
 
     Function BindListBySQL(ByVal sqlString As String)
-        Dim data As Object = New DataAccessLayer
+        Dim data As New DataAccessLayer
         Me.DataSource = data.RunSqlDataTable(sqlString)
         Me.DataBind()
         data.Dispose()
     End Function
 
     Public Function BindListBySQL(ByVal sqlString As String, ByVal isAddItem As Boolean)
-        Dim data As Object = New DataAccessLayer
+        Dim data As New DataAccessLayer
         Me.DataSource = data.RunSqlDataTable(sqlString)
         Me.DataBind()
         data.Dispose()

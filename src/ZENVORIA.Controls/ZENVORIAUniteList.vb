@@ -87,7 +87,7 @@ Public Property ListBindSQL() As String
 
     Public Sub ShowList()
         '1.联动下拉列表的级数，如果是3就要绑定第0.1.2号下拉列表
-        Dim z As Integer = SetListLevel
+        Dim ListLevel As Integer = SetListLevel
         Dim db As New DataAccessLayer
         ds = db.RunSqlDataSet(ListBindSQL)
         db.Dispose()
@@ -102,16 +102,16 @@ Public Property ListBindSQL() As String
 
         '2.添加列表。
         If IsBindList = False Then
-            AddList(z)
+            AddList(ListLevel)
         End If
 
         '3.绑定List第一个
         If Not Page.IsPostBack Then
-            BindListMaster(z)
+            BindListMaster(ListLevel)
         End If
 
         '4.绑定其他的列表
-        BindListOther(z)
+        BindListOther(ListLevel)
         If Not Page.IsPostBack Then
             SetTextVaule()
         End If
@@ -128,7 +128,6 @@ Public Property ListBindSQL() As String
     ''' <remarks></remarks>
     Private Sub AddList(ByVal ListLevel As Integer)
         Dim i As Integer = 0
-        Dim m_dv As New DataView
         Dim LstMaster As ZENVORIADropDownList
         '1.添加两个TEXTBOX以便接收列表的值和文本。
         Txt_Value.ID = "TxtValue"
@@ -163,7 +162,6 @@ Public Property ListBindSQL() As String
     ''' <param name="ListLevel"></param>
     ''' <remarks></remarks>
     Private Sub BindListMaster(ByVal ListLevel As Integer)
-        Dim i As Integer = 0, dv As New DataView
         Dim LstMaster As ZENVORIADropDownList
         Dim ArrMasterValue() As String
         ArrMasterValue = Txt_Value.TextTrimNone.Split("|")
@@ -176,7 +174,7 @@ Public Property ListBindSQL() As String
 
 
     Private Sub BindListOther(ByVal ListLevel As Integer)
-        Dim i As Integer = 0, m_dv As New DataView
+        Dim i As Integer = 0, m_dv As DataView
         Dim LstMaster, LstMasterFather As ZENVORIADropDownList
         Dim ArrMasterValue() As String
 
@@ -206,8 +204,7 @@ Public Property ListBindSQL() As String
     ''' the lower ones and rebuilds both text boxes.
     ''' </summary>
     Public Sub SetListValue()
-        Dim m_i As Integer = 0, m_dv As New DataView
-        Dim LstMaster, LstMasterFather As ZENVORIADropDownList
+        Dim LstMaster As ZENVORIADropDownList
         Dim ArrMasterValue() As String
 
         ArrMasterValue = Txt_Value.TextTrimNone.Split("|")

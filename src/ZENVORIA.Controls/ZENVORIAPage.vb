@@ -725,7 +725,7 @@ Public Property Btn_PrevText() As String
 
     Private Sub WritePageJS()
 
-        Dim strClientISD As String
+        Dim strClientID As String
         Dim str As New System.Text.StringBuilder
         str.Append("<script language=""javascript"">")
         str.Append("function page(){")
@@ -736,17 +736,17 @@ Public Property Btn_PrevText() As String
         str.Append("ikeyCode=window.event.keyCode;")
         str.Append("switch(ikeyCode){")
         str.Append("	case 37: case 33:")
-        strClientISD = Me.ClientID
-        str.Append("		document.getElementById(""" & strClientISD & "_btn_Prev"").click();break;")
+        strClientID = Me.ClientID
+        str.Append("		document.getElementById(""" & strClientID & "_btn_Prev"").click();break;")
         str.Append("	case 39: case 34:")
-        str.Append("		document.getElementById(""" & strClientISD & "_btn_Next"").click();break;")
+        str.Append("		document.getElementById(""" & strClientID & "_btn_Next"").click();break;")
         str.Append("	case 36:")
-        str.Append("		document.getElementById(""" & strClientISD & "_btn_First"").click();break;")
+        str.Append("		document.getElementById(""" & strClientID & "_btn_First"").click();break;")
         str.Append("	case 35:")
-        str.Append("		document.getElementById(""" & strClientISD & "_btn_Last"").click();break;")
+        str.Append("		document.getElementById(""" & strClientID & "_btn_Last"").click();break;")
         str.Append("}")
-        str.Append("txt = document.getElementById(""" & strClientISD & "_txt_No"");")
-        str.Append("go = document.getElementById(""" & strClientISD & "_btn_GO"");")
+        str.Append("txt = document.getElementById(""" & strClientID & "_txt_No"");")
+        str.Append("go = document.getElementById(""" & strClientID & "_btn_GO"");")
         str.Append(" if (txt) {")
         str.Append("  if (go) {")
         str.Append("    switch(ikeyCode){")
@@ -795,7 +795,7 @@ Public Property Btn_PrevText() As String
             AddHandler btn_GO.Click, AddressOf btn_GO_click
 
             Rpt_pageList.ItemTemplate = New AddLinkButtonTemplate
-            AddHandler Rpt_pageList.ItemCommand, AddressOf Rpt2_PageList_ItemCommand
+            AddHandler Rpt_pageList.ItemCommand, AddressOf Rpt_pageList_ItemCommand
 
             Me.Controls.Add(New LiteralControl("<table ID=""Tbl_Page"" width=""100%"" height=""26""  border=""0"" cellpadding=""0"" cellspacing=""1""><tr><TD ID=""TD_DataCount"" align=""center"" class='" & CssClass & "'>"))
             Me.Controls.Add(lbl_DataAllCount1)
@@ -850,16 +850,16 @@ Public Property Btn_PrevText() As String
 
     Private Sub btn_GO_click(ByVal Sender As Object, ByVal E As System.EventArgs)
         If Value_DataAllCount = 0 Then Exit Sub
-        Dim __ToPage = txt_PageNo.Text
-        __ToPage = Fix(Val(__ToPage))
-        If Integer.Parse(__ToPage) < 1 Then __ToPage = "1"
-        If Integer.Parse(__ToPage) > Integer.Parse(Value_PageCount) Then __ToPage = Value_PageCount
-        bindShowDataObject(__ToPage)
+        Dim toPage = txt_PageNo.Text
+        toPage = Fix(Val(toPage))
+        If Integer.Parse(toPage) < 1 Then toPage = "1"
+        If Integer.Parse(toPage) > Integer.Parse(Value_PageCount) Then toPage = Value_PageCount
+        bindShowDataObject(toPage)
         txt_PageNo.Text = ""
     End Sub
 
 
-    Private Sub Rpt2_PageList_ItemCommand(ByVal Sender As Object, ByVal E As RepeaterCommandEventArgs)
+    Private Sub Rpt_pageList_ItemCommand(ByVal Sender As Object, ByVal E As RepeaterCommandEventArgs)
         bindShowDataObject(E.CommandArgument)
     End Sub
 
@@ -930,20 +930,19 @@ Public Property Btn_PrevText() As String
 
         Select Case SetDataSourceKind
             Case 1
-                Dim __dt As DataTable = dal.RunSqlDataTable(myQuery)
-                obj_ShowData.DataSource = __dt
+                obj_ShowData.DataSource = dal.RunSqlDataTable(myQuery)
             Case 2, 3
-                Dim __DataTitle() As BaseTitle = dal.RunSqlStructBaseTitle(myQuery, newPageSize, SetTitleCount, SetDateFormat, SetIntroTitleCount)
-                If Value_DataAllCount < __DataTitle.Length Then
-                    Dim aa As Object = Value_DataAllCount
-                    Select Case aa
+                Dim dataTitle() As BaseTitle = dal.RunSqlStructBaseTitle(myQuery, newPageSize, SetTitleCount, SetDateFormat, SetIntroTitleCount)
+                If Value_DataAllCount < dataTitle.Length Then
+                    Dim dataAllCount As Integer = Value_DataAllCount
+                    Select Case dataAllCount
                         Case 0
                             obj_ShowData.DataSource = Nothing
                         Case Else
-                            Dim m(aa - 1) As BaseTitle
+                            Dim m(dataAllCount - 1) As BaseTitle
                             Dim mi As Integer = 0
                             Dim dt As BaseTitle
-                            For Each dt In __DataTitle
+                            For Each dt In dataTitle
                                 m(mi).ID = dt.ID
                                 m(mi).URL = dt.URL
                                 m(mi).Title = dt.Title
@@ -953,12 +952,12 @@ Public Property Btn_PrevText() As String
                                 m(mi).ImagePath = dt.ImagePath
                                 m(mi).Introduction = dt.Introduction
                                 mi = mi + 1
-                                If mi = aa Then Exit For
+                                If mi = dataAllCount Then Exit For
                             Next
                             obj_ShowData.DataSource = m
                     End Select
                 Else
-                    obj_ShowData.DataSource = __DataTitle
+                    obj_ShowData.DataSource = dataTitle
                 End If
             Case 4
                 obj_ShowData.DataSource = dal.RunSqlStructCusTitle(myQuery, newPageSize)
@@ -985,7 +984,7 @@ Public Property Btn_PrevText() As String
         Dim nowPage As Integer = Value_PageIndex
         Dim cyNum As Integer = (nowPage - 1) \ toPageNum
         Dim cyFirst As Integer = 1
-        Dim cyLast As Integer = 10
+        Dim cyLast As Integer = toPageNum
 
         If allPage <= toPageNum Then
             cyLast = allPage
@@ -1021,7 +1020,7 @@ Public Property Btn_PrevText() As String
             Select Case aPage
                 Case 0
                     btn_page.Text = "..." & "&nbsp;"
-                Case 11
+                Case toPageNum + 1
                     btn_page.Text = "..." & "&nbsp;"
                 Case Else
                     If refNum = Value_PageIndex Then
@@ -1040,10 +1039,6 @@ Public Property Btn_PrevText() As String
 #End Region
 
 #Region "获取总记录数"
-    Private Sub GetPageInfo()
-        GetDataCount()
-
-    End Sub
     Private Sub GetDataCount()
         Dim sbd = New StringBuilder
         Dim _sqlTable As String = SqlTableNames
@@ -1059,10 +1054,10 @@ Public Property Btn_PrevText() As String
             Value_DataAllCount = "0"
             PublicClass.ResponseWrite(dal.ErrorMsg, True)
         End If
-        Dim aa As Integer = Value_DataAllCount
-        Dim bb As Integer = Value_PageSize
-        Value_PageCount = aa \ bb + IIf((aa Mod bb) = 0, 0, 1)
-        ViewState("LastQuery") = ViewState("LastQueryTemplate").Replace("{o}", aa - bb * (Value_PageCount - 1))
+        Dim dataCount As Integer = Value_DataAllCount
+        Dim pageSize As Integer = Value_PageSize
+        Value_PageCount = dataCount \ pageSize + IIf((dataCount Mod pageSize) = 0, 0, 1)
+        ViewState("LastQuery") = ViewState("LastQueryTemplate").Replace("{o}", dataCount - pageSize * (Value_PageCount - 1))
     End Sub
 #End Region
 

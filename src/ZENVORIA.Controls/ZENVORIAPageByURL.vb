@@ -21,7 +21,7 @@ Public Class ZENVORIAPageByURL
     Dim dal As New DataAccessLayer
 
     Dim str_URLParameter As String = ""
-    Dim str_DataAllCount As Integer
+    Dim int_DataAllCount As Integer
     Dim int_PageIndex As Integer = 1
     Dim int_PageCount As Integer
     Dim int_PageSize As Integer = 20
@@ -90,18 +90,17 @@ Public Class ZENVORIAPageByURL
     Description("从URL获取查询条件。")> _
     Public ReadOnly Property GetAllQuery() As String
         Get
-            Dim sl As String, argn() As String, argvn() As String, temp As String
+            Dim argn() As String, argvn() As String, temp As String
             Dim tpn As String, sqlresult As String
-            Dim brandid As String
+            Dim strKey As String
 
-            brandid = HttpContext.Current.Request.QueryString("key")
-            If brandid Is Nothing Then
+            strKey = HttpContext.Current.Request.QueryString("key")
+            If strKey Is Nothing Then
                 Return _SetQuery
             Else
-                brandid = Encryptor.Decrypt(brandid.Replace("_", "+").Replace("!", "/"))  '解密
-                brandid = HttpContext.Current.Server.UrlDecode(brandid).Replace("'", "")  '转换编码+去掉单引号
-                sl = brandid
-                argn = sl.Split("`")
+                strKey = Encryptor.Decrypt(strKey.Replace("_", "+").Replace("!", "/"))  '解密
+                strKey = HttpContext.Current.Server.UrlDecode(strKey).Replace("'", "")  '转换编码+去掉单引号
+                argn = strKey.Split("`")
                 temp = ""
                 sqlresult = ""
                 For Each temp In argn
@@ -146,7 +145,7 @@ Public Class ZENVORIAPageByURL
                             ''203,数字,数字的选择 '或者
                             sqlresult = sqlresult & " or  " & argvn(1) & " = " & NumericValue(argvn(2)) & ")"
                         Case Else
-                            HttpContext.Current.Response.Write(brandid)
+                            HttpContext.Current.Response.Write(strKey)
                             HttpContext.Current.Response.End()
                     End Select
                 Next
@@ -168,10 +167,10 @@ Public Class ZENVORIAPageByURL
     DefaultValue("0")> _
     Public Property DataAllCount() As String
         Get
-            Return str_DataAllCount
+            Return int_DataAllCount
         End Get
         Set(ByVal Value As String)
-            str_DataAllCount = CInt(Value)
+            int_DataAllCount = CInt(Value)
         End Set
     End Property
 
@@ -544,7 +543,7 @@ Public Class ZENVORIAPageByURL
 
         Dim argn() As String, temp() As String, tpn As String, tdr As String
         Dim ss() As String
-        Dim tempurl As Object
+        Dim tempurl As String
         Dim i As Integer
 
         tempurl = HttpContext.Current.Request.Url.AbsolutePath
@@ -700,7 +699,7 @@ Public Class ZENVORIAPageByURL
 
         intCount = CInt(DataAllCount)
         intPageSize = PageSize
-        PageCount = CLng(DataAllCount) \ intPageSize + IIf(intCount Mod intPageSize = 0, 0, 1)
+        PageCount = intCount \ intPageSize + IIf(intCount Mod intPageSize = 0, 0, 1)
     End Sub
 
 #Region "GetPageSQL_Power 万能版本"

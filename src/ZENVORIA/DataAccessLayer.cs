@@ -147,7 +147,7 @@ namespace ZENVORIA
                 sw = new StreamWriter(filePath, true, System.Text.Encoding.Unicode);
                 sw.Write(s.ToString());
             }
-            catch (Exception ex) { HttpContext.Current.Response.Write("没有访问日志文件的权限！或日志文件只读!"); }
+            catch (Exception) { HttpContext.Current.Response.Write("没有访问日志文件的权限！或日志文件只读!"); }
             finally
             {
                 if (sw != null)
@@ -441,38 +441,38 @@ namespace ZENVORIA
 					if (cm.Connection.State == System.Data.ConnectionState.Broken || cm.Connection.State == System.Data.ConnectionState.Closed)
 						cm.Connection.Open();
 
-					DataStruct.BaseTitle[] GetNewsSorts = new DataStruct.BaseTitle[DataCount];
+					DataStruct.BaseTitle[] titles = new DataStruct.BaseTitle[DataCount];
 					using SqlDataReader Temp = cm.ExecuteReader();
 					int i = 0; while (i < DataCount && Temp.Read())
 					{
-						GetNewsSorts[i].ID = Temp[0].ToString();
-						GetNewsSorts[i].URL = Temp[1].ToString();
+						titles[i].ID = Temp[0].ToString();
+						titles[i].URL = Temp[1].ToString();
 						if (TitleCount == 0)
 						{
-							GetNewsSorts[i].AllTitle = Temp[2].ToString();
-							GetNewsSorts[i].Title = Temp[2].ToString();
+							titles[i].AllTitle = Temp[2].ToString();
+							titles[i].Title = Temp[2].ToString();
 						}
 						else
 						{
-							GetNewsSorts[i].AllTitle = Temp[2].ToString();
-							GetNewsSorts[i].Title = Functions.strCal(Temp[2].ToString(), TitleCount);
+							titles[i].AllTitle = Temp[2].ToString();
+							titles[i].Title = Functions.strCal(Temp[2].ToString(), TitleCount);
 						}
 						if (DateFormat.Length == 0)
-							GetNewsSorts[i].AddedDate = Temp[3].ToString(); 
+							titles[i].AddedDate = Temp[3].ToString(); 
 						else
-							GetNewsSorts[i].AddedDate = DateTime.Parse(Temp[3].ToString()).ToString(DateFormat);
+							titles[i].AddedDate = DateTime.Parse(Temp[3].ToString()).ToString(DateFormat);
 
-						GetNewsSorts[i].Hits = Temp[4].ToString();
-						GetNewsSorts[i].ImagePath = Temp[5].ToString();
+						titles[i].Hits = Temp[4].ToString();
+						titles[i].ImagePath = Temp[5].ToString();
 
 						if (IntroCount == 0)
-							GetNewsSorts[i].Introduction = Temp[6].ToString();
+							titles[i].Introduction = Temp[6].ToString();
 						else
-							GetNewsSorts[i].Introduction = Functions.strCal(Temp[6].ToString(), IntroCount);
+							titles[i].Introduction = Functions.strCal(Temp[6].ToString(), IntroCount);
 
 						i++;
 					}
-					return GetNewsSorts;
+					return titles;
 				}
 				catch (Exception exp) { SetErrorMsg("RunSqlStructBT", SQL, exp.Message); return null; }
 				finally { if (isUseTrans == false) cm.Connection.Close(); }            
@@ -521,17 +521,17 @@ namespace ZENVORIA
                 if (cm.Connection.State == System.Data.ConnectionState.Broken || cm.Connection.State == System.Data.ConnectionState.Closed)
                     cm.Connection.Open();
 
-                DataStruct.ListTitle[] GetNewsSorts = new DataStruct.ListTitle[DataCount];
+                DataStruct.ListTitle[] titles = new DataStruct.ListTitle[DataCount];
 
                 using SqlDataReader Temp = cm.ExecuteReader();
                 int i = 0;
                 while (i < DataCount && Temp.Read())
                 {
-                    GetNewsSorts[i].id = Temp[0].ToString();
-                    GetNewsSorts[i].txt = Temp[1].ToString();
+                    titles[i].id = Temp[0].ToString();
+                    titles[i].txt = Temp[1].ToString();
                     i++;
                 }
-                return GetNewsSorts;
+                return titles;
             }
              catch (Exception exp) { SetErrorMsg("RunSqlStrs", SQL, exp.Message); return null; }
             finally { if (isUseTrans == false) cm.Connection.Close(); }            
@@ -580,21 +580,21 @@ namespace ZENVORIA
                 if (cm.Connection.State == System.Data.ConnectionState.Broken || cm.Connection.State == System.Data.ConnectionState.Closed)
                     cm.Connection.Open();
 
-                DataStruct.CusTitle[] GetNewsSorts = new DataStruct.CusTitle[DataCount];
+                DataStruct.CusTitle[] titles = new DataStruct.CusTitle[DataCount];
                 
                 using SqlDataReader Temp = cm.ExecuteReader();
                 int i = 0;
                 int n = Temp.FieldCount - 2;
                 while (i < DataCount && Temp.Read())
                 {
-                    GetNewsSorts[i].ID = Temp[0].ToString();
-                    GetNewsSorts[i].Title = Temp[1].ToString();
-                    GetNewsSorts[i].str = new string[n];
+                    titles[i].ID = Temp[0].ToString();
+                    titles[i].Title = Temp[1].ToString();
+                    titles[i].str = new string[n];
                     for (int j = 0; j < n; j++)
-                        GetNewsSorts[i].str[j] = Temp.GetValue(j + 2).ToString();
+                        titles[i].str[j] = Temp.GetValue(j + 2).ToString();
                     i++;
                 }
-                return GetNewsSorts;
+                return titles;
             }
             catch (Exception exp) { SetErrorMsg("RunSqlStrs", SQL, exp.Message); return null; }
             finally { if (isUseTrans == false) cm.Connection.Close(); }
@@ -684,12 +684,12 @@ namespace ZENVORIA
 			using SqlDataReader Temp = cm.ExecuteReader(CommandBehavior.SingleRow);
 			if (Temp.Read() == true)
 			{
-				int tempfiel = Temp.FieldCount;
-				string[] GetNewsSorts = new string[tempfiel];
-				for (int i = 0; i < tempfiel; i++)
-					GetNewsSorts[i] = Temp.GetValue(i).ToString();
+				int fieldCount = Temp.FieldCount;
+				string[] strs = new string[fieldCount];
+				for (int i = 0; i < fieldCount; i++)
+					strs[i] = Temp.GetValue(i).ToString();
 
-				return GetNewsSorts;
+				return strs;
 			}
 			else
 				{Temp.Close(); return null;}
@@ -817,7 +817,7 @@ namespace ZENVORIA
 				SqlDataReader Temp = cm.ExecuteReader(CommandBehavior.CloseConnection);
 				if (Temp.HasRows) return true; else return false;
 			}
-			catch (Exception exp) { errorMsg = "运行RunSqlExists函数时出现错误。<BR>错误信息：" + exp.Message; SetErrorMsg("RunSqlDataSet", SQL, exp.Message); return true; }
+			catch (Exception exp) { SetErrorMsg("RunSqlDataSet", SQL, exp.Message); return true; }
 			finally { if (isUseTrans == false) cm.Connection.Close(); }
 		}
 
@@ -861,7 +861,6 @@ namespace ZENVORIA
 		insertstr=insertstr.Remove(insertstr.Length-2,2);
 		insertstr.Append(")  select scope_identity() as a1");
 		string retid=RunSqlGetID(insertstr.ToString());
-		insertstr.Length=1;
 			if(retid==null)
 				return "-1";
 			else

@@ -99,9 +99,7 @@ namespace ZENDATO.Test.Test
 			str += " select InventoryID as id , InventoryID as txt from InventoryID"; 
 			#endregion
 			
-			System.Data.DataSet DataSet1 = new System.Data.DataSet();
-
-			DataSet1 = dal.RunSqlDataSet(str);
+			System.Data.DataSet DataSet1 = dal.RunSqlDataSet(str);
 
 			Lst_InventoryID.DataSource = DataSet1.Tables[0];
 			Lst_InventoryID.DataBind();			

@@ -89,15 +89,15 @@ namespace ZENDATO.Test.zh
 		}
 		private string GetConnString(string DbName)
 		{
-			string sourt="";
+			string source="";
 			
 			if (Txt_SL.TextTrimNone.Length==0)
-				sourt=".";
+				source=".";
 			else
-				sourt=".\\" + Txt_SL.TextTrimNone;
+				source=".\\" + Txt_SL.TextTrimNone;
 			
 			System.Data.SqlClient.SqlConnectionStringBuilder builder = new System.Data.SqlClient.SqlConnectionStringBuilder();
-			builder.DataSource = sourt;
+			builder.DataSource = source;
 			builder.InitialCatalog = DbName;
 			builder.PersistSecurityInfo = false;
 			builder.UserID = Txt_SA.TextTrimNone;
@@ -107,7 +107,7 @@ namespace ZENDATO.Test.zh
 
 		private void DataList1_ItemCommand(object source, System.Web.UI.WebControls.DataListCommandEventArgs e)
 		{
-			string TableName=((System.Web.UI.WebControls.DataListCommandEventArgs)e).CommandArgument.ToString();
+			string TableName=e.CommandArgument.ToString();
 			
 			string sql = "SELECT  top 1 tbl.name AS TableName, tbl.xtype AS TableType, " +
 				" col.name AS FieldName, tt.name AS FieldType, col.length AS FieldLength " +

@@ -8,7 +8,6 @@ Imports System.Web.UI
 ''' PublicPage 的摘要说明。
 ''' 此为新的翻页控件。执行数据库的分页功能。
 ''' </summary>
-''' <id>1325</id>
 <ToolboxData("<{0}:ZENVORIAPageByURL runat=server></{0}:ZENVORIAPageByURL>"), _
 DefaultProperty("翻页控件，每次只返回当前页需要的记录。支持SQL Server 、Access、Excel等的分页。"), _
 Browsable(True)> _
